@@ -2,6 +2,12 @@ Imports System.Text
 
 Public NotInheritable Class IniHelper
 
+    Shared Sub New()
+        ' Chr and Asc of codes from 128 to 255 need code page 1252, which .NET Core only has
+        ' once this provider is registered.
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
+    End Sub
+
     ''' <summary>
     ''' Reads a value from a settings file.
     ''' </summary>
@@ -49,9 +55,9 @@ Public NotInheritable Class IniHelper
     Public Shared Function ToggleHighBitChars(text As String) As String
         Dim x As String = String.Empty, i As Integer
         For i = 1 To Len(text)
-            ' Codes below 128 gain 128 and codes above 128 lose it, e.g. "A" (65) becomes
-            ' Chr(193), and 193 becomes 65.
-            If Asc(Mid(text, i, 1)) < 128 Then x = CStr(Asc(Mid(text, i, 1)) + 128) Else If Asc(Mid(text, i, 1)) > 128 Then x = CStr(Asc(Mid(text, i, 1)) - 128)
+            ' Codes below 128 gain 128 and codes from 128 up lose it, e.g. "A" (65) becomes
+            ' Chr(193), 193 becomes 65 and 128 becomes 0.
+            If Asc(Mid(text, i, 1)) < 128 Then x = CStr(Asc(Mid(text, i, 1)) + 128) Else If Asc(Mid(text, i, 1)) >= 128 Then x = CStr(Asc(Mid(text, i, 1)) - 128)
             ' The Mid statement rewrites the local copy of text, so the caller's string stays
             ' unchanged.
             Mid(text, i, 1) = Chr(CInt(x))

@@ -28,7 +28,7 @@ Friend NotInheritable Class LoanApiClient
     ''' <returns>Returns an <see cref="OperationResult"/> containing the status code, the returned data and the status message.</returns>
     Public Function FetchRecord(ByVal agreementNo As String) As OperationResult
 
-        Dim ResponseObj As New OperationResult, paramsObj As New LoanPayload
+        Dim ResponseObj As New OperationResult, paramsObj As New LoanRecord
 
         ' .NET Framework 4.5.2 does not enable TLS 1.2 by default. This setting is process-wide,
         ' so it also applies to every other connection in the application.
@@ -56,7 +56,7 @@ Friend NotInheritable Class LoanApiClient
 
                 ' A body that is not valid JSON makes DeserializeObject throw, and that exception
                 ' reaches the caller.
-                paramsObj = Newtonsoft.Json.JsonConvert.DeserializeObject(Of LoanPayload)(response.Content)
+                paramsObj = Newtonsoft.Json.JsonConvert.DeserializeObject(Of LoanRecord)(response.Content)
                 ResponseObj._data = paramsObj
 
             Case System.Net.HttpStatusCode.Unauthorized
@@ -102,7 +102,7 @@ Friend NotInheritable Class LoanApiClient
     ''' Posts the body to a sub-path of the agreement resource. Success sets only the status code,
     ''' and no call here writes to the log file.
     ''' </summary>
-    Public Function SubmitRecord(ByVal agreementNo As String, ByVal body As RequestBody) As OperationResult
+    Public Function SubmitRecord(ByVal agreementNo As String, ByVal body As AgreementLink) As OperationResult
 
         System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
         Dim ResponseObj As New OperationResult

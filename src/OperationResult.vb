@@ -3,7 +3,7 @@
 ''' </summary>
 Public NotInheritable Class OperationResult
     Public _statusCode As String
-    Public _data As LoanPayload
+    Public _data As LoanRecord
     Public _errorDetails As ErrorResponse
     Public _message As String
 
