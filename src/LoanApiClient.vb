@@ -68,9 +68,13 @@ Friend NotInheritable Class LoanApiClient
             Case System.Net.HttpStatusCode.BadRequest, System.Net.HttpStatusCode.InternalServerError
                 ResponseObj._statusCode = CStr(CInt(response.StatusCode))
                 Dim errHandle As New ErrorResponse
-                errHandle = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ErrorResponse)(response.Content)
+                Try
+                    errHandle = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ErrorResponse)(response.Content)
+                Catch ex As Newtonsoft.Json.JsonException
+                    ' A body that is not JSON, such as an HTML error page, keeps the empty ErrorResponse.
+                End Try
                 ResponseObj._errorDetails = errHandle
-                For Each err As ErrorItem In ResponseObj._errorDetails.errors
+                For Each err As ErrorItem In If(ResponseObj._errorDetails?.errors, New List(Of ErrorItem))
                     ' _message starts as Nothing, which & treats as empty. Two errors "A" and "B"
                     ' therefore give "A" & vbCrLf & "B" & vbCrLf.
                     ResponseObj._message &= err.message & vbCrLf
@@ -131,9 +135,12 @@ Friend NotInheritable Class LoanApiClient
             Case System.Net.HttpStatusCode.BadRequest, System.Net.HttpStatusCode.InternalServerError
                 ResponseObj._statusCode = CStr(CInt(response.StatusCode))
                 Dim errHandle As New ErrorResponse
-                errHandle = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ErrorResponse)(response.Content)
+                Try
+                    errHandle = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ErrorResponse)(response.Content)
+                Catch ex As Newtonsoft.Json.JsonException
+                End Try
                 ResponseObj._errorDetails = errHandle
-                For Each err As ErrorItem In ResponseObj._errorDetails.errors
+                For Each err As ErrorItem In If(ResponseObj._errorDetails?.errors, New List(Of ErrorItem))
                     ResponseObj._message &= err.message & vbCrLf
                 Next
 
@@ -198,9 +205,12 @@ Friend NotInheritable Class LoanApiClient
             Case System.Net.HttpStatusCode.BadRequest, System.Net.HttpStatusCode.InternalServerError
                 ResponseObj.statusCode = CStr(CInt(response.StatusCode))
                 Dim errHandle As New ErrorResponse
-                errHandle = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ErrorResponse)(response.Content)
+                Try
+                    errHandle = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ErrorResponse)(response.Content)
+                Catch ex As Newtonsoft.Json.JsonException
+                End Try
                 ResponseObj.errors = errHandle
-                For Each err As ErrorItem In ResponseObj.errors.errors
+                For Each err As ErrorItem In If(ResponseObj.errors?.errors, New List(Of ErrorItem))
                     ResponseObj.message &= err.message & vbCrLf
                 Next
 
@@ -253,9 +263,12 @@ Friend NotInheritable Class LoanApiClient
             Case System.Net.HttpStatusCode.BadRequest, System.Net.HttpStatusCode.InternalServerError
                 balanceObj.statusCode = CStr(CInt(response.StatusCode))
                 Dim errHandle As New ErrorResponse
-                errHandle = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ErrorResponse)(response.Content)
+                Try
+                    errHandle = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ErrorResponse)(response.Content)
+                Catch ex As Newtonsoft.Json.JsonException
+                End Try
                 balanceObj.errors = errHandle
-                For Each err As ErrorItem In balanceObj.errors.errors
+                For Each err As ErrorItem In If(balanceObj.errors?.errors, New List(Of ErrorItem))
                     balanceObj.message &= err.message & vbCrLf
                 Next
 
@@ -301,14 +314,14 @@ Friend NotInheritable Class LoanApiClient
 
         Select Case response.StatusCode
             Case System.Net.HttpStatusCode.OK
-                ' The file name is the text after the first "=" in Content-Disposition, so
-                ' "attachment; filename=a.pdf" gives "a.pdf". Quotes or any later "=" parts are
-                ' not removed. If the header is absent, filename stays Nothing.
+                ' The file name is the text after the first "=" in Content-Disposition, up to the
+                ' next ";" and without quotes, so 'attachment; filename="a.pdf"; filename*=...' gives
+                ' "a.pdf". If the header is absent, filename stays Nothing.
                 For Each param As Parameter In response.Headers
                     If param.Name = "Content-Disposition" Then
                         Dim arr As String() = param.Value.Split("=")
                         If arr.Length >= 2 Then
-                            responseObj.filename = arr(1)
+                            responseObj.filename = arr(1).Split(";"c)(0).Trim().Trim(""""c)
                         End If
                     End If
                 Next
@@ -322,9 +335,12 @@ Friend NotInheritable Class LoanApiClient
             Case System.Net.HttpStatusCode.BadRequest, System.Net.HttpStatusCode.InternalServerError
                 responseObj.statuscode = CStr(CInt(response.StatusCode))
                 Dim errHandle As New ErrorResponse
-                errHandle = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ErrorResponse)(response.Content)
+                Try
+                    errHandle = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ErrorResponse)(response.Content)
+                Catch ex As Newtonsoft.Json.JsonException
+                End Try
                 responseObj.errors = errHandle
-                For Each err As ErrorItem In responseObj.errors.errors
+                For Each err As ErrorItem In If(responseObj.errors?.errors, New List(Of ErrorItem))
                     responseObj.message &= err.message & vbCrLf
                 Next
 
@@ -370,7 +386,7 @@ Friend NotInheritable Class LoanApiClient
                     If param.Name = "Content-Disposition" Then
                         Dim arr As String() = param.Value.Split("=")
                         If arr.Length >= 2 Then
-                            responseObj.filename = arr(1)
+                            responseObj.filename = arr(1).Split(";"c)(0).Trim().Trim(""""c)
                         End If
                     End If
                 Next
@@ -383,9 +399,12 @@ Friend NotInheritable Class LoanApiClient
             Case System.Net.HttpStatusCode.BadRequest, System.Net.HttpStatusCode.InternalServerError
                 responseObj.statuscode = CStr(CInt(response.StatusCode))
                 Dim errHandle As New ErrorResponse
-                errHandle = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ErrorResponse)(response.Content)
+                Try
+                    errHandle = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ErrorResponse)(response.Content)
+                Catch ex As Newtonsoft.Json.JsonException
+                End Try
                 responseObj.errors = errHandle
-                For Each err As ErrorItem In responseObj.errors.errors
+                For Each err As ErrorItem In If(responseObj.errors?.errors, New List(Of ErrorItem))
                     responseObj.message &= err.message & vbCrLf
                 Next
 

@@ -88,4 +88,34 @@ Public NotInheritable Class LoanApiClientTests
         Dim nothingListening As FileResponse = NewClient().DownloadDocumentById(1, "A-1001", "")
         Assert.Equal("Internet connection not enabled", nothingListening.statuscode)
     End Sub
+
+    <Fact>
+    Public Sub ServerErrorsWithoutAnErrorListGiveAnErrorResult()
+        Dim body As String = Nothing
+        Using listener As New System.Net.HttpListener()
+            listener.Prefixes.Add(Url & "/")
+            listener.Start()
+            Task.Run(Sub()
+                         Try
+                             Do
+                                 Dim context As System.Net.HttpListenerContext = listener.GetContext()
+                                 context.Response.StatusCode = 500
+                                 Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(body)
+                                 context.Response.OutputStream.Write(bytes, 0, bytes.Length)
+                                 context.Response.Close()
+                             Loop
+                         Catch ex As Exception
+                         End Try
+                     End Sub)
+            For Each body In {"<html><body>Internal Server Error</body></html>", "", "{""message"":""failed""}"}
+                Dim client As LoanApiClient = NewClient()
+                Assert.Equal("500", client.FetchRecord("A-1001")._statusCode)
+                Assert.Equal("500", client.SubmitRecord("A-1001", New AgreementLink)._statusCode)
+                Assert.Equal("500", UploadOne(client, "A-1001", "ID", New UploadFile With {.fileName = "id.pdf", .buffer = {1}}).statusCode)
+                Assert.Equal("500", client.FetchDetails("A-1001").statusCode)
+                Assert.Equal("500", client.DownloadDocumentByKey("1", "LMS-5001").statuscode)
+                Assert.Equal("500", client.DownloadDocumentById(1, "A-1001", "").statuscode)
+            Next
+        End Using
+    End Sub
 End Class
