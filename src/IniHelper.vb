@@ -20,7 +20,7 @@ Public NotInheritable Class IniHelper
         ' The buffer's capacity is passed along as its size, so at most 500 characters are
         ' expected back.
         Dim sb As StringBuilder = New StringBuilder(500)
-        Dim res = ba.fj(section, key, String.Empty, sb, sb.Capacity, filePath)
+        Dim res = NativeMethods.GetPrivateProfileString(section, key, String.Empty, sb, sb.Capacity, filePath)
 
         Dim retValue As String = sb.ToString()
         ' Any empty result, however it came about, gives back defaultValue instead.
@@ -40,7 +40,7 @@ Public NotInheritable Class IniHelper
         ' Only a thrown exception makes this return False, and exceptions of every type are
         ' caught.
         Try
-            ba.fj(section, key, value, filePath)
+            NativeMethods.WritePrivateProfileString(section, key, value, filePath)
         Catch ex As Exception
             Return False
         End Try

@@ -1,15 +1,15 @@
 ''' <summary>
-''' Stand-in, in managed code, for the two Windows kernel32 profile-string functions that ba
-''' declares on Windows: GetPrivateProfileString (6 arguments) and WritePrivateProfileString
-''' (4 arguments). Sections are [name] lines, keys key=value lines, names matched ignoring case.
+''' Stand-in, in managed code, for the two Windows kernel32 profile-string functions that
+''' NativeMethods declares on Windows: GetPrivateProfileString and WritePrivateProfileString.
+''' Sections are [name] lines, keys key=value lines, names matched ignoring case.
 ''' </summary>
-Friend NotInheritable Class ba
+Friend NotInheritable Class NativeMethods
 
     ''' <summary>
     ''' Copies the key's value, or the default where the file, section or key is missing, into
     ''' retVal, at most size - 1 characters, and returns how many were copied.
     ''' </summary>
-    Public Shared Function fj(ByVal section As String, ByVal key As String, ByVal defaultValue As String, ByVal retVal As System.Text.StringBuilder, ByVal size As Integer, ByVal filePath As String) As Integer
+    Public Shared Function GetPrivateProfileString(ByVal section As String, ByVal key As String, ByVal defaultValue As String, ByVal retVal As System.Text.StringBuilder, ByVal size As Integer, ByVal filePath As String) As Integer
         Dim lines As List(Of String) = ReadLines(filePath)
         Dim sectionEnd As Integer
         Dim index As Integer = FindKey(lines, section, key, sectionEnd)
@@ -24,7 +24,7 @@ Friend NotInheritable Class ba
     ''' Sets the key in its section, replacing its value or adding the key, and the section and
     ''' the file where they are missing. Returns 1, as the Windows function does on success.
     ''' </summary>
-    Public Shared Function fj(ByVal section As String, ByVal key As String, ByVal value As String, ByVal filePath As String) As Integer
+    Public Shared Function WritePrivateProfileString(ByVal section As String, ByVal key As String, ByVal value As String, ByVal filePath As String) As Integer
         Dim lines As List(Of String) = ReadLines(filePath)
         Dim sectionEnd As Integer
         Dim index As Integer = FindKey(lines, section, key, sectionEnd)
