@@ -20,7 +20,7 @@ Public NotInheritable Class IniHelper
         ' The buffer's capacity is passed along as its size, so at most 500 characters are
         ' expected back.
         Dim sb As StringBuilder = New StringBuilder(500)
-        Dim res = NativeMethods.GetPrivateProfileString(section, key, String.Empty, sb, sb.Capacity, filePath)
+        NativeMethods.GetPrivateProfileString(section, key, String.Empty, sb, sb.Capacity, filePath)
 
         Dim retValue As String = sb.ToString()
         ' Any empty result, however it came about, gives back defaultValue instead.
@@ -53,14 +53,14 @@ Public NotInheritable Class IniHelper
     ''' <param name="text">Input string</param>
     ''' <returns>The transformed string</returns>
     Public Shared Function ToggleHighBitChars(text As String) As String
-        Dim x As String = String.Empty, i As Integer
+        Dim code As Integer, i As Integer
         For i = 1 To Len(text)
             ' Codes below 128 gain 128 and codes from 128 up lose it, e.g. "A" (65) becomes
             ' Chr(193), 193 becomes 65 and 128 becomes 0.
-            If Asc(Mid(text, i, 1)) < 128 Then x = CStr(Asc(Mid(text, i, 1)) + 128) Else If Asc(Mid(text, i, 1)) >= 128 Then x = CStr(Asc(Mid(text, i, 1)) - 128)
+            If Asc(Mid(text, i, 1)) < 128 Then code = Asc(Mid(text, i, 1)) + 128 Else If Asc(Mid(text, i, 1)) >= 128 Then code = Asc(Mid(text, i, 1)) - 128
             ' The Mid statement rewrites the local copy of text, so the caller's string stays
             ' unchanged.
-            Mid(text, i, 1) = Chr(CInt(x))
+            Mid(text, i, 1) = Chr(code)
         Next
 
         Return text

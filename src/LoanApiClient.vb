@@ -28,7 +28,7 @@ Friend NotInheritable Class LoanApiClient
     ''' <returns>Returns an <see cref="OperationResult"/> containing the status code, the returned data and the status message.</returns>
     Public Function FetchRecord(ByVal agreementNo As String) As OperationResult
 
-        Dim ResponseObj As New OperationResult, paramsObj As New LoanRecord
+        Dim ResponseObj As New OperationResult
 
         ' .NET Framework 4.5.2 does not enable TLS 1.2 by default. This setting is process-wide,
         ' so it also applies to every other connection in the application.
@@ -56,8 +56,7 @@ Friend NotInheritable Class LoanApiClient
 
                 ' A body that is not valid JSON makes DeserializeObject throw, and that exception
                 ' reaches the caller.
-                paramsObj = Newtonsoft.Json.JsonConvert.DeserializeObject(Of LoanRecord)(response.Content)
-                ResponseObj._data = paramsObj
+                ResponseObj._data = Newtonsoft.Json.JsonConvert.DeserializeObject(Of LoanRecord)(response.Content)
 
             Case System.Net.HttpStatusCode.Unauthorized
                 ResponseObj._statusCode = CStr(CInt(response.StatusCode))
