@@ -1,5 +1,6 @@
 ''' <summary>
-''' Jobs 1 to 3: IniHelper on a settings file written in a temporary folder.
+''' IniHelper's reading, writing and high-bit flipping, on a settings file written in a temporary
+''' folder.
 ''' </summary>
 Public NotInheritable Class IniHelperTests
 

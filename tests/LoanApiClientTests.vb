@@ -1,6 +1,6 @@
 ''' <summary>
-''' Jobs 4 to 9: LoanApiClient, created as Main creates it, against the partner-service stand-in
-''' started in-process on a loopback port, afresh for each test.
+''' LoanApiClient's calls, with the client created as Main creates it, against the partner-service
+''' stand-in started in-process on a loopback port, afresh for each test.
 ''' </summary>
 Public NotInheritable Class LoanApiClientTests
 
